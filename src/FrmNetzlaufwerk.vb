@@ -26,6 +26,7 @@ Partial Public Class frmNetz
     End Function
     Private Shared appMutex As Mutex
     Private zweiteInstanz As Boolean = False
+    Public SP(71) As String 'Texte aus Sprachen.LadeTexte, Index 1 bis 70
     Public strAktIP As String = ""
     Public strRemote As String = "" 'aktueller Name des Remote-PC
     Public strAnyDesk As String = ""

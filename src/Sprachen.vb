@@ -90,7 +90,7 @@ Module Sprachen
         Dim i As Integer = 0
         Dim sR As New Text.StringBuilder(1024)
         ' UCase makes the language code case-insensitive, so "en" selects the English file.
-        Select Case UCase(frmNetzLauf.Lang)
+        Select Case UCase(frmNetz.Lang)
             Case "DE"
                 DateiLang = strAppPath & "\deutsch.lng"
             Case "EN"
@@ -107,7 +107,7 @@ Module Sprachen
         If Not IO.File.Exists(DateiLang) Then
             i = 1
             Do
-                frmNetzLauf.SP(i) = sT(i)
+                frmNetz.SP(i) = sT(i)
                 i = i + 1
             Loop Until i > 70
         Else
@@ -120,7 +120,7 @@ Module Sprachen
                 ' Incrementing before storing makes the first line land in SP(1), matching the
                 ' built-in texts, which leave index 0 unused.
                 i = i + 1
-                frmNetzLauf.SP(i) = StrReaderLang.ReadLine()
+                frmNetz.SP(i) = StrReaderLang.ReadLine()
             End While
             StrReaderLang.Close()
             FileStreamLang.Close()
