@@ -266,7 +266,7 @@ Partial Public Class frmNetz
         Using dlg As New frmMsg
             dlg.Text = LanguageManager.T("PROFILE_PASSWORD_TITLE")
             dlg.lblTitel.Text = LanguageManager.T("PROFILE_PASSWORD_PROMPT")
-            dlg.btnOK.Text = LanguageManager.T("")
+            dlg.btnOK.Text = LanguageManager.T("btnOK")
             dlg.btnAbbruch.Text = LanguageManager.T("btnABBRUCH")
             dlg.GesperrtBisUtc = If(blockedUntilUtc = DateTime.MinValue,
                                     DateTime.MinValue,
