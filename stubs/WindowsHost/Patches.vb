@@ -40,6 +40,9 @@ Public NotInheritable Class Patches
         harmony.Patch(AccessTools.Method(GetType(Directory), "SetAccessControl", {GetType(String), GetType(DirectorySecurity)}), prefix:=Prefix(NameOf(SecurityDescriptors.SetPrefix), GetType(SecurityDescriptors)))
         harmony.Patch(AccessTools.Method(GetType(File), "GetAccessControl", {GetType(String)}), prefix:=Prefix(NameOf(SecurityDescriptors.GetFilePrefix), GetType(SecurityDescriptors)))
         harmony.Patch(AccessTools.Method(GetType(File), "SetAccessControl", {GetType(String), GetType(FileSecurity)}), prefix:=Prefix(NameOf(SecurityDescriptors.SetPrefix), GetType(SecurityDescriptors)))
+
+        ' Modal dialogs close after the handler that set DialogResult, as on Windows.
+        harmony.Patch(AccessTools.PropertySetter(GetType(Windows.Forms.Form), "DialogResult"), prefix:=Prefix(NameOf(WinForms.DialogResultPrefix), GetType(WinForms)))
     End Sub
 
     Private Shared Function Prefix(name As String, type As Type) As HarmonyMethod
