@@ -1,6 +1,5 @@
 ' Stand-in for the parts of Windows that Mono lacks (see README): installs Harmony patches into the
 ' current AppDomain. The host calls Install before it runs the program; tests call it first too.
-Imports System.Reflection.Emit
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports HarmonyLib
@@ -8,11 +7,20 @@ Imports HarmonyLib
 Public NotInheritable Class Patches
 
     Private Shared installed As Boolean
+    Private Shared ReadOnly Detours As New List(Of Object)
 
     ''' <summary>Windows API entry points ("dll!entry") and the managed stand-ins their calls go to.</summary>
     Private Shared ReadOnly Replacements As New Dictionary(Of String, MethodInfo)(StringComparer.OrdinalIgnoreCase) From {
         {"kernel32.dll!GetPrivateProfileStringW", GetType(IniFiles).GetMethod("GetPrivateProfileString")},
-        {"kernel32.dll!WritePrivateProfileStringW", GetType(IniFiles).GetMethod("WritePrivateProfileString")}
+        {"kernel32.dll!WritePrivateProfileStringW", GetType(IniFiles).GetMethod("WritePrivateProfileString")},
+        {"mpr.dll!WNetGetConnectionW", GetType(Mpr).GetMethod("WNetGetConnection")},
+        {"mpr.dll!WNetAddConnection2W", GetType(Mpr).GetMethod("WNetAddConnection2")},
+        {"mpr.dll!WNetCancelConnection2W", GetType(Mpr).GetMethod("WNetCancelConnection2")},
+        {"bassmod.dll!BASSMOD_Init", GetType(BassMod.Library).GetMethod("BASSMOD_Init")},
+        {"bassmod.dll!BASSMOD_Free", GetType(BassMod.Library).GetMethod("BASSMOD_Free")},
+        {"bassmod.dll!BASSMOD_MusicLoad", GetType(BassMod.Library).GetMethod("BASSMOD_MusicLoad")},
+        {"bassmod.dll!BASSMOD_MusicPlay", GetType(BassMod.Library).GetMethod("BASSMOD_MusicPlay")},
+        {"bassmod.dll!BASSMOD_MusicStop", GetType(BassMod.Library).GetMethod("BASSMOD_MusicStop")}
     }
 
     Public Shared Sub Install()
@@ -20,15 +28,11 @@ Public NotInheritable Class Patches
         installed = True
         Dim harmony As New Harmony("WindowsHost")
 
-        ' Calls of Windows DLLs in the program go to the managed stand-ins of the same shape.
-        Dim redirect As New HarmonyMethod(GetType(Patches).GetMethod(NameOf(RedirectCalls), BindingFlags.NonPublic Or BindingFlags.Static))
+        ' The program's Windows DLL functions are detoured to the managed stand-ins of the same shape.
         For Each type In GetType(Netzlaufwerk.SettingsStore).Assembly.GetTypes()
-            For Each method In type.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Static).
-                Cast(Of MethodBase)().Concat(type.GetConstructors(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Instance))
-                If method.GetMethodBody() Is Nothing OrElse method.IsGenericMethodDefinition OrElse type.IsGenericTypeDefinition Then Continue For
-                If PatchProcessor.ReadMethodBody(method).Any(Function(code) Replacement(TryCast(code.Value, MethodInfo)) IsNot Nothing) Then
-                    harmony.Patch(method, transpiler:=redirect)
-                End If
+            For Each method In type.GetMethods(BindingFlags.DeclaredOnly Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static)
+                Dim found = Replacement(method)
+                If found IsNot Nothing Then Detours.Add(Detour(method, found))
             Next
         Next
 
@@ -40,6 +44,11 @@ Public NotInheritable Class Patches
         harmony.Patch(AccessTools.Method(GetType(Directory), "SetAccessControl", {GetType(String), GetType(DirectorySecurity)}), prefix:=Prefix(NameOf(SecurityDescriptors.SetPrefix), GetType(SecurityDescriptors)))
         harmony.Patch(AccessTools.Method(GetType(File), "GetAccessControl", {GetType(String)}), prefix:=Prefix(NameOf(SecurityDescriptors.GetFilePrefix), GetType(SecurityDescriptors)))
         harmony.Patch(AccessTools.Method(GetType(File), "SetAccessControl", {GetType(String), GetType(FileSecurity)}), prefix:=Prefix(NameOf(SecurityDescriptors.SetPrefix), GetType(SecurityDescriptors)))
+
+        ' Processes: named mutexes across processes, runas, the program's copies under the host.
+        harmony.Patch(AccessTools.Constructor(GetType(Threading.Mutex), {GetType(Boolean), GetType(String), GetType(Boolean).MakeByRefType()}), postfix:=New HarmonyMethod(GetType(Processes).GetMethod(NameOf(Processes.MutexPostfix))))
+        harmony.Patch(AccessTools.Method(GetType(Diagnostics.Process), "Start", {GetType(Diagnostics.ProcessStartInfo)}), prefix:=Prefix(NameOf(Processes.StartPrefix), GetType(Processes)))
+        harmony.Patch(AccessTools.Method(GetType(Diagnostics.Process), "GetProcessesByName", {GetType(String), GetType(String)}), postfix:=New HarmonyMethod(GetType(Processes).GetMethod(NameOf(Processes.ByNamePostfix))))
 
         ' Modal dialogs close after the handler that set DialogResult, as on Windows.
         harmony.Patch(AccessTools.PropertySetter(GetType(Windows.Forms.Form), "DialogResult"), prefix:=Prefix(NameOf(WinForms.DialogResultPrefix), GetType(WinForms)))
@@ -63,16 +72,15 @@ Public NotInheritable Class Patches
         Return found
     End Function
 
-    Private Shared Function RedirectCalls(instructions As IEnumerable(Of CodeInstruction)) As IEnumerable(Of CodeInstruction)
-        Dim list = instructions.ToList()
-        For Each code In list
-            Dim found = Replacement(TryCast(code.operand, MethodInfo))
-            If found IsNot Nothing Then
-                code.opcode = OpCodes.Call
-                code.operand = found
-            End If
-        Next
-        Return list
+    ''' <summary>
+    ''' Harmony cannot patch an extern method, and the methods that call bassmod.dll hold exception
+    ''' filters it cannot rebuild; the MonoMod detour inside Harmony's assembly redirects the extern itself.
+    ''' </summary>
+    Private Shared Function Detour(source As MethodInfo, target As MethodInfo) As Object
+        Dim monoMod = GetType(Harmony).Assembly
+        Dim factoryType = monoMod.GetType("MonoMod.Core.DetourFactory", True)
+        Dim create = factoryType.GetMethod("CreateDetour", {monoMod.GetType("MonoMod.Core.IDetourFactory", True), GetType(MethodBase), GetType(MethodBase), GetType(Boolean)})
+        Return create.Invoke(Nothing, {factoryType.GetProperty("Current").GetValue(Nothing), source, target, True})
     End Function
 
 End Class
