@@ -1,7 +1,7 @@
 ' Stand-in for the BASSMOD music library (bassmod.dll, beside the exe): there is no sound device
 ' here, so nothing is heard. It answers as the library does: 1 for success, 0 for failure (not
 ' initialised, already initialised, no music loaded, a module file that cannot be read). The
-' Windows host redirects modSound's calls here.
+' Windows host redirects modSound's calls here (a Declare passes its strings ByRef).
 Public NotInheritable Class Library
 
     Private Shared initialized As Boolean
@@ -23,7 +23,7 @@ Public NotInheritable Class Library
         Return 1
     End Function
 
-    Public Shared Function BASSMOD_MusicLoad(mem As Short, file As String, offset As Integer, length As Integer, flags As Integer) As Short
+    Public Shared Function BASSMOD_MusicLoad(mem As Short, ByRef file As String, offset As Integer, length As Integer, flags As Integer) As Short
         If Not initialized Then Return 0
         Try
             loaded = IO.File.ReadAllBytes(file).Length > 0
