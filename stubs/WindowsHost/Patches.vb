@@ -47,6 +47,7 @@ Public NotInheritable Class Patches
 
         ' Processes: named mutexes across processes, runas, the program's copies under the host.
         harmony.Patch(AccessTools.Constructor(GetType(Threading.Mutex), {GetType(Boolean), GetType(String), GetType(Boolean).MakeByRefType()}), postfix:=New HarmonyMethod(GetType(Processes).GetMethod(NameOf(Processes.MutexPostfix))))
+        harmony.Patch(AccessTools.Method(GetType(Threading.WaitHandle), "Dispose", {GetType(Boolean)}), prefix:=Prefix(NameOf(Processes.DisposePrefix), GetType(Processes)))
         harmony.Patch(AccessTools.Method(GetType(Diagnostics.Process), "Start", {GetType(Diagnostics.ProcessStartInfo)}), prefix:=Prefix(NameOf(Processes.StartPrefix), GetType(Processes)))
         harmony.Patch(AccessTools.Method(GetType(Diagnostics.Process), "GetProcessesByName", {GetType(String), GetType(String)}), postfix:=New HarmonyMethod(GetType(Processes).GetMethod(NameOf(Processes.ByNamePostfix))))
 

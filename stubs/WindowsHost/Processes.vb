@@ -1,5 +1,6 @@
 ' Stand-in for what Windows does with processes and that Mono lacks: a named Mutex seen by every
-' process of the machine (a lock file per name, held while the process lives); the verb runas
+' process of the machine (a lock file per name, held while the process lives or until the
+' handle that created it is closed); the verb runas
 ' (the UAC prompt: start through the host where the user can elevate, else decline as Windows
 ' does with error 1223); a program name found on PATH as ShellExecute finds it; copies running
 ' under the host found by the program's process name.
@@ -12,9 +13,10 @@ Public NotInheritable Class Processes
 
     Private Shared ReadOnly LockFolder As String = Path.Combine(Path.GetTempPath(), "WindowsHost-mutex")
     Private Shared ReadOnly Held As New Dictionary(Of String, Integer)(StringComparer.Ordinal)
+    Private Shared ReadOnly Owners As New Runtime.CompilerServices.ConditionalWeakTable(Of Mutex, String)
 
     ''' <summary>After Mutex(initiallyOwned, name, createdNew): createdNew is False while another process holds the name.</summary>
-    Public Shared Sub MutexPostfix(<HarmonyLib.HarmonyArgument(1)> name As String, <HarmonyLib.HarmonyArgument(2)> ByRef createdNew As Boolean)
+    Public Shared Sub MutexPostfix(__instance As Mutex, <HarmonyLib.HarmonyArgument(1)> name As String, <HarmonyLib.HarmonyArgument(2)> ByRef createdNew As Boolean)
         If String.IsNullOrEmpty(name) Then Return
         SyncLock Held
             If Held.ContainsKey(name) Then
@@ -36,6 +38,20 @@ Public NotInheritable Class Processes
                 Return
             End If
             Held(name) = fd
+            Owners.Add(__instance, name)
+            createdNew = True
+        End SyncLock
+    End Sub
+
+    ''' <summary>Closing the handle that created the name ends it, as closing the last handle does on Windows.</summary>
+    Public Shared Sub DisposePrefix(__instance As WaitHandle)
+        Dim mutex = TryCast(__instance, Mutex)
+        Dim name As String = Nothing
+        If mutex Is Nothing OrElse Not Owners.TryGetValue(mutex, name) Then Return
+        SyncLock Held
+            Owners.Remove(mutex)
+            Syscall.close(Held(name))
+            Held.Remove(name)
         End SyncLock
     End Sub
 

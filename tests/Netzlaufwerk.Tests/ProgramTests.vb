@@ -1,0 +1,143 @@
+' Jobs of the whole program, started as the README starts it (the host beside Netzlaufwerk.exe,
+' here the test folder): auto mode with the log, single instance, the restart that waits for the
+' old copy, and the log and help viewers.
+Imports System.Diagnostics
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Forms
+
+<Collection("Profiles")>
+Public Class ProgramTests
+
+    Private Const SingleInstance As String = "Netzlaufwerk_AW_Einmalig"
+    Private ReadOnly scratch As String = TestWorld.Fresh()
+    Private ReadOnly viewers As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "bin"))
+
+    Private Function StartCopy(home As String, ParamArray switches As String()) As Process
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WindowsHost.exe") & """ " & String.Join(" ", switches)) With {.UseShellExecute = False}
+        info.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(home, "data")
+        info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(home, "config")
+        Return Process.Start(info)
+    End Function
+
+    ''' <summary>A copy has passed the single-instance check once its personal folder exists.</summary>
+    Private Shared Function WaitFor(condition As Func(Of Boolean), seconds As Integer) As Boolean
+        Dim watch = Stopwatch.StartNew()
+        While watch.Elapsed.TotalSeconds < seconds
+            If condition() Then Return True
+            Thread.Sleep(200)
+        End While
+        Return condition()
+    End Function
+
+    Private Shared Function NameIsFree() As Boolean
+        Dim createdNew As Boolean
+        Using probe As New Mutex(True, SingleInstance, createdNew)
+            Return createdNew
+        End Using
+    End Function
+
+    Private Shared Function Running(program As String, argument As String) As Process
+        For Each folder In Directory.GetDirectories("/proc")
+            Dim pid As Integer
+            If Not Integer.TryParse(Path.GetFileName(folder), pid) Then Continue For
+            Try
+                Dim commandLine = File.ReadAllText(Path.Combine(folder, "cmdline"))
+                If commandLine.Contains(program) AndAlso commandLine.Contains(argument) Then Return Process.GetProcessById(pid)
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ArgumentException
+            End Try
+        Next
+        Return Nothing
+    End Function
+
+    <Fact>
+    Public Sub AutoModeConnectsSkipsProtectedEntriesLogsAndEnds()
+        Dim admin = SharedSetUp("Start#123")
+        admin.Save(Entry("Q:", "\\127.0.0.1\share", DriveProfileScope.SharedComputer))
+        Dim secret = Entry("P:", "\\127.0.0.1\geheim", DriveProfileScope.SharedComputer)
+        secret.RequireProgramPassword = True
+        admin.Save(secret)
+        ' The countdown that ends the run after a skipped entry, in the copy's own personal folder
+        ' (its base folder ends with a separator).
+        Dim personal = Path.Combine(scratch, "root", "data", "Netzlaufwerk", "Portable",
+                                    CRC32_AW.ComputeHexFromString((AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/").ToUpperInvariant()))
+        Directory.CreateDirectory(personal)
+        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "PExit", "3", Path.Combine(personal, "Preferences.ini"))
+        Dim listener As New TcpListener(IPAddress.Loopback, 445)
+        listener.Start()
+        Try
+            Using copy = StartCopy(Path.Combine(scratch, "root"), "/portable", "/log=true", "/auto=true")
+                Dim ended = copy.WaitForExit(60000)
+                If Not ended Then copy.Kill()
+                Assert.True(ended, "auto mode did not end")
+            End Using
+        Finally
+            listener.Stop()
+        End Try
+        Dim data = Path.Combine(scratch, "root", "data")
+        Dim log = File.ReadAllText(Path.Combine(data, "Netzlaufwerk", "netzlaufwerk.log"))
+        Assert.Contains("MapDrive Ergebnis für Q:: 0", log)
+        Assert.Contains("Passwortgeschützter Eintrag im Auto-Modus wird übersprungen", log)
+        Dim mappings = File.ReadAllText(Path.Combine(data, "WindowsHost", "network-drives.txt"))
+        Assert.Contains("Q:" & vbTab & "\\127.0.0.1\share" & vbTab & "anna" & vbTab & "Daten Q:", mappings)
+        Assert.DoesNotContain("P:", mappings)
+    End Sub
+
+    <Fact>
+    Public Sub SecondCopyIsRefusedWhileTheFirstRuns()
+        Dim home = Path.Combine(scratch, "first")
+        Using first = StartCopy(home, "/portable")
+            Try
+                Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(home, "data", "Netzlaufwerk")), 30), "first copy did not start")
+                Assert.False(NameIsFree())
+            Finally
+                first.Kill()
+                first.WaitForExit()
+            End Try
+        End Using
+        Assert.True(NameIsFree())
+    End Sub
+
+    <Fact>
+    Public Sub RestartedCopyWaitsUntilTheOldCopyHasEnded()
+        Dim oldHome = Path.Combine(scratch, "old"), newHome = Path.Combine(scratch, "new")
+        Using old = StartCopy(oldHome, "/portable")
+            Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(oldHome, "data", "Netzlaufwerk")), 30), "old copy did not start")
+            Using restarted = StartCopy(newHome, "/portable", "/restart-parent=" & old.Id)
+                Try
+                    Dim newStarted = Function() Directory.Exists(Path.Combine(newHome, "data", "Netzlaufwerk"))
+                    Assert.False(WaitFor(newStarted, 5))
+                    old.Kill()
+                    Assert.True(WaitFor(newStarted, 15), "restarted copy did not go on")
+                    Assert.False(NameIsFree())
+                Finally
+                    restarted.Kill()
+                    restarted.WaitForExit()
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LogButtonOpensTheLogAndF1TheHelpInTheirViewers()
+        Environment.SetEnvironmentVariable("PATH", viewers & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Dim log = Path.Combine(scratch, "root", "data", "Netzlaufwerk", "netzlaufwerk.log")
+        Directory.CreateDirectory(Path.GetDirectoryName(log))
+        File.WriteAllText(log, "Eintrag")
+        Using form As New frmNetz()
+            GetType(frmNetz).GetMethod("btnLog_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {Nothing, EventArgs.Empty})
+            GetType(frmNetz).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {New KeyEventArgs(Keys.F1)})
+        End Using
+        For Each viewer In {Tuple.Create("notepad.exe", log), Tuple.Create("HH.EXE", "netzlaufwerk.chm")}
+            Dim shown As Process = Nothing
+            Assert.True(WaitFor(Function()
+                                    shown = Running(viewer.Item1, viewer.Item2)
+                                    Return shown IsNot Nothing
+                                End Function, 10), viewer.Item1 & " was not started")
+            shown.Kill()
+        Next
+    End Sub
+
+End Class
