@@ -53,9 +53,11 @@ Public Class ProgramTests
     End Function
 
     <Fact>
-    Public Sub AutoModeConnectsSkipsProtectedEntriesLogsAndEnds()
+    Public Sub AutoModeWaitsForTheVpnConnectsSkipsProtectedEntriesAndTheCountdownDisconnectsThem()
         Dim admin = SharedSetUp("Start#123")
-        admin.Save(Entry("Q:", "\\127.0.0.1\share", DriveProfileScope.SharedComputer))
+        Dim vpnEntry = Entry("Q:", "\\127.0.0.1\share", DriveProfileScope.SharedComputer)
+        vpnEntry.WaitForVpn = True
+        admin.Save(vpnEntry)
         Dim secret = Entry("P:", "\\127.0.0.1\geheim", DriveProfileScope.SharedComputer)
         secret.RequireProgramPassword = True
         admin.Save(secret)
@@ -65,6 +67,10 @@ Public Class ProgramTests
                                     CRC32_AW.ComputeHexFromString((AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/").ToUpperInvariant()))
         Directory.CreateDirectory(personal)
         WindowsHost.IniFiles.WritePrivateProfileString("Setup", "PExit", "3", Path.Combine(personal, "Preferences.ini"))
+        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "VPN", "127.0.0.1", Path.Combine(personal, "Preferences.ini"))
+        ' The protected drive is mapped from an earlier run; the countdown's end disconnects it.
+        WindowsStubs.NetworkDrives.StoreFile = Path.Combine(scratch, "root", "data", "WindowsHost", "network-drives.txt")
+        Assert.Equal(0, NetworkDriveService.Map("P:", "\\127.0.0.1\geheim", Nothing, Nothing))
         Dim listener As New TcpListener(IPAddress.Loopback, 445)
         listener.Start()
         Try
