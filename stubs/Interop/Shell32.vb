@@ -38,11 +38,7 @@ Namespace Shell32
         Friend Sub New(letter As String)
             Me.letter = letter
         End Sub
-        Public Property Name As String
-            Get
-                Dim found = WindowsStubs.NetworkDrives.Find(letter)
-                Return If(found Is Nothing OrElse found.Name = "", found?.Remote, found.Name)
-            End Get
+        Public WriteOnly Property Name As String
             Set(value As String)
                 WindowsStubs.NetworkDrives.SetName(letter, value)
             End Set
