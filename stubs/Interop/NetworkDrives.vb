@@ -52,7 +52,8 @@ Namespace WindowsStubs
 
         ''' <summary>WNetGetConnectionW.</summary>
         Public Shared Function GetConnection(local As String, remote As StringBuilder, ByRef length As Integer) As Integer
-            If DeviceName(local) Is Nothing OrElse remote Is Nothing Then Return 87 'ERROR_INVALID_PARAMETER
+            If DeviceName(local) Is Nothing Then Return 1200 'ERROR_BAD_DEVICE
+            If remote Is Nothing Then Return 87 'ERROR_INVALID_PARAMETER
             Dim found = Find(local)
             If found Is Nothing Then Return 2250 'ERROR_NOT_CONNECTED
             If length < found.Remote.Length + 1 Then
@@ -66,8 +67,8 @@ Namespace WindowsStubs
         ''' <summary>WNetAddConnection2W for a disk resource.</summary>
         Public Shared Function AddConnection(local As String, remote As String, user As String) As Integer
             Dim device = DeviceName(local)
-            If device Is Nothing OrElse remote Is Nothing OrElse Not remote.StartsWith("\\") OrElse
-               remote.Substring(2).Split("\"c).Length < 2 Then Return 87
+            If device Is Nothing Then Return 1200 'ERROR_BAD_DEVICE
+            If remote Is Nothing OrElse Not remote.StartsWith("\\") OrElse remote.Substring(2).Split("\"c).Length < 2 Then Return 67 'ERROR_BAD_NET_NAME
             SyncLock Gate
                 Dim list = Load()
                 If list.Any(Function(m) m.Letter = device) Then Return 85 'ERROR_ALREADY_ASSIGNED
@@ -80,7 +81,7 @@ Namespace WindowsStubs
         ''' <summary>WNetCancelConnection2W.</summary>
         Public Shared Function CancelConnection(local As String) As Integer
             Dim device = DeviceName(local)
-            If device Is Nothing Then Return 87
+            If device Is Nothing Then Return 2250
             SyncLock Gate
                 Dim list = Load()
                 If list.RemoveAll(Function(m) m.Letter = device) = 0 Then Return 2250

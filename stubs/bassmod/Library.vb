@@ -7,8 +7,6 @@ Public NotInheritable Class Library
     Private Shared initialized As Boolean
     Private Shared loaded As Boolean
 
-    Public Shared ReadOnly Property Playing As Boolean
-
     Public Shared Function BASSMOD_Init(device As Integer, freq As Integer, flags As Integer) As Short
         If initialized Then Return 0
         initialized = True
@@ -19,7 +17,6 @@ Public NotInheritable Class Library
         If Not initialized Then Return 0
         initialized = False
         loaded = False
-        _Playing = False
         Return 1
     End Function
 
@@ -30,19 +27,16 @@ Public NotInheritable Class Library
         Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException
             loaded = False
         End Try
-        _Playing = False
         Return If(loaded, 1S, 0S)
     End Function
 
     Public Shared Function BASSMOD_MusicPlay() As Short
         If Not loaded Then Return 0
-        _Playing = True
         Return 1
     End Function
 
     Public Shared Function BASSMOD_MusicStop() As Short
         If Not loaded Then Return 0
-        _Playing = False
         Return 1
     End Function
 

@@ -13,7 +13,6 @@ Public Class ProgramTests
 
     Private Const SingleInstance As String = "Netzlaufwerk_AW_Einmalig"
     Private ReadOnly scratch As String = TestWorld.Fresh()
-    Private ReadOnly viewers As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", "stubs", "bin"))
 
     Private Function StartCopy(home As String, ParamArray switches As String()) As Process
         Dim info As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "WindowsHost.exe") & """ " & String.Join(" ", switches)) With {.UseShellExecute = False}
@@ -93,15 +92,20 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub SecondCopyIsRefusedWhileTheFirstRuns()
-        Dim home = Path.Combine(scratch, "first")
-        Using first = StartCopy(home, "/portable")
-            Try
-                Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(home, "data", "Netzlaufwerk")), 30), "first copy did not start")
-                Assert.False(NameIsFree())
-            Finally
-                first.Kill()
-                first.WaitForExit()
-            End Try
+        Dim firstHome = Path.Combine(scratch, "first"), secondHome = Path.Combine(scratch, "second")
+        Using first = StartCopy(firstHome, "/portable")
+            Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(firstHome, "data", "Netzlaufwerk")), 30), "first copy did not start")
+            Using second = StartCopy(secondHome, "/portable")
+                Try
+                    ' The second copy stops at its refusal message and never reaches its entries.
+                    Assert.False(WaitFor(Function() Directory.Exists(Path.Combine(secondHome, "data", "Netzlaufwerk")), 8))
+                    Assert.False(second.HasExited)
+                Finally
+                    second.Kill()
+                    first.Kill()
+                    first.WaitForExit()
+                End Try
+            End Using
         End Using
         Assert.True(NameIsFree())
     End Sub
@@ -128,7 +132,6 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub LogButtonOpensTheLogAndF1TheHelpInTheirViewers()
-        Environment.SetEnvironmentVariable("PATH", viewers & ":" & Environment.GetEnvironmentVariable("PATH"))
         Dim log = Path.Combine(scratch, "root", "data", "Netzlaufwerk", "netzlaufwerk.log")
         Directory.CreateDirectory(Path.GetDirectoryName(log))
         File.WriteAllText(log, "Eintrag")

@@ -1,8 +1,40 @@
 ' The About box: scroller text, music through bassmod.dll, F11 toggles, closing stops it.
+Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 
 <Collection("Forms")>
 Public Class SoundTests
+
+    <DllImport("libX11.so.6")>
+    Private Shared Function XOpenDisplay(name As IntPtr) As IntPtr
+    End Function
+    <DllImport("libX11.so.6")>
+    Private Shared Function XSetInputFocus(display As IntPtr, window As IntPtr, revertTo As Integer, time As IntPtr) As Integer
+    End Function
+    <DllImport("libX11.so.6")>
+    Private Shared Function XKeysymToKeycode(display As IntPtr, keysym As IntPtr) As Byte
+    End Function
+    <DllImport("libXtst.so.6")>
+    Private Shared Function XTestFakeKeyEvent(display As IntPtr, keycode As Integer, isPress As Boolean, delay As IntPtr) As Integer
+    End Function
+    <DllImport("libX11.so.6")>
+    Private Shared Function XCloseDisplay(display As IntPtr) As Integer
+    End Function
+
+    ''' <summary>Gives the window the keyboard, as a window manager does on a click, and presses F11 on it.</summary>
+    Private Shared Sub PressF11(window As Form)
+        Const XK_F11 As Integer = &HFFC8
+        Dim display = XOpenDisplay(IntPtr.Zero)
+        XSetInputFocus(display, window.Handle, 2, IntPtr.Zero)
+        Dim key = XKeysymToKeycode(display, New IntPtr(XK_F11))
+        XTestFakeKeyEvent(display, key, True, IntPtr.Zero)
+        XTestFakeKeyEvent(display, key, False, IntPtr.Zero)
+        XCloseDisplay(display)
+        Dim watch = Diagnostics.Stopwatch.StartNew()
+        While watch.ElapsedMilliseconds < 500
+            Application.DoEvents()
+        End While
+    End Sub
 
     <Fact>
     Public Sub AboutBoxPlaysMusicThatF11TogglesAndClosingStops()
@@ -14,9 +46,9 @@ Public Class SoundTests
             Assert.True(modSound.SoundAktiv, modSound.SoundFehler)
             Assert.StartsWith("Netzlaufwerk", about.ScrollerA1.TextToScroll)
             Assert.DoesNotContain(LanguageManager.T("SOUND_UNAVAILABLE"), about.ScrollerA1.TextToScroll)
-            modSound.Sound_Toggle()
+            PressF11(about)
             Assert.False(modSound.SoundAktiv)
-            modSound.Sound_Toggle()
+            PressF11(about)
             Assert.True(modSound.SoundAktiv)
             about.Close()
             Assert.False(modSound.SoundAktiv)
