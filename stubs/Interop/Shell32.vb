@@ -5,7 +5,7 @@ Namespace Shell32
 
     Public Class Shell
         ''' <summary>A folder for "X:\" when X: is a mapped network drive, else Nothing.</summary>
-        Public Function [NameSpace](vDir As Object) As Folder
+        Public Function [NameSpace](vDir As Object) As Folder2
             Dim text = TryCast(vDir, String)
             If text Is Nothing Then Return Nothing
             Dim letter = text.TrimEnd("\"c)
@@ -14,21 +14,14 @@ Namespace Shell32
         End Function
     End Class
 
-    Public Class Folder
-        Protected ReadOnly Letter As String
-        Friend Sub New(letter As String)
-            Me.Letter = letter
-        End Sub
-    End Class
-
     Public Class Folder2
-        Inherits Folder
+        Private ReadOnly letter As String
         Friend Sub New(letter As String)
-            MyBase.New(letter)
+            Me.letter = letter
         End Sub
         Public ReadOnly Property Self As FolderItem
             Get
-                Return New FolderItem(Letter)
+                Return New FolderItem(letter)
             End Get
         End Property
     End Class

@@ -21,7 +21,6 @@ Public Class ProgramTests
         Return Process.Start(info)
     End Function
 
-    ''' <summary>A copy has passed the single-instance check once its personal folder exists.</summary>
     Private Shared Function WaitFor(condition As Func(Of Boolean), seconds As Integer) As Boolean
         Dim watch = Stopwatch.StartNew()
         While watch.Elapsed.TotalSeconds < seconds
@@ -29,6 +28,11 @@ Public Class ProgramTests
             Thread.Sleep(200)
         End While
         Return condition()
+    End Function
+
+    ''' <summary>A copy has passed the single-instance check and loads its entries once its personal folder exists.</summary>
+    Private Shared Function Loaded(home As String) As Func(Of Boolean)
+        Return Function() Directory.Exists(Path.Combine(home, "data", "Netzlaufwerk"))
     End Function
 
     Private Shared Function NameIsFree() As Boolean
@@ -94,11 +98,11 @@ Public Class ProgramTests
     Public Sub SecondCopyIsRefusedWhileTheFirstRuns()
         Dim firstHome = Path.Combine(scratch, "first"), secondHome = Path.Combine(scratch, "second")
         Using first = StartCopy(firstHome, "/portable")
-            Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(firstHome, "data", "Netzlaufwerk")), 30), "first copy did not start")
+            Assert.True(WaitFor(Loaded(firstHome), 30), "first copy did not start")
             Using second = StartCopy(secondHome, "/portable")
                 Try
                     ' The second copy stops at its refusal message and never reaches its entries.
-                    Assert.False(WaitFor(Function() Directory.Exists(Path.Combine(secondHome, "data", "Netzlaufwerk")), 8))
+                    Assert.False(WaitFor(Loaded(secondHome), 8))
                     Assert.False(second.HasExited)
                 Finally
                     second.Kill()
@@ -114,13 +118,12 @@ Public Class ProgramTests
     Public Sub RestartedCopyWaitsUntilTheOldCopyHasEnded()
         Dim oldHome = Path.Combine(scratch, "old"), newHome = Path.Combine(scratch, "new")
         Using old = StartCopy(oldHome, "/portable")
-            Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(oldHome, "data", "Netzlaufwerk")), 30), "old copy did not start")
+            Assert.True(WaitFor(Loaded(oldHome), 30), "old copy did not start")
             Using restarted = StartCopy(newHome, "/portable", "/restart-parent=" & old.Id)
                 Try
-                    Dim newStarted = Function() Directory.Exists(Path.Combine(newHome, "data", "Netzlaufwerk"))
-                    Assert.False(WaitFor(newStarted, 5))
+                    Assert.False(WaitFor(Loaded(newHome), 5))
                     old.Kill()
-                    Assert.True(WaitFor(newStarted, 15), "restarted copy did not go on")
+                    Assert.True(WaitFor(Loaded(newHome), 15), "restarted copy did not go on")
                     Assert.False(NameIsFree())
                 Finally
                     restarted.Kill()
