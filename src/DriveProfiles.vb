@@ -189,8 +189,8 @@ Public NotInheritable Class DriveProfiles
             transaction.Complete()
         End Using
         ' The session stays unlocked with the hash it just stored, so later shared calls pass
-        ' RequireSharedAuthorization.
-        If item.Scope = DriveProfileScope.SharedComputer AndAlso initialHash IsNot Nothing Then authorizedHash = initialHash
+        ' RequireSharedAuthorization; a hash given while another was already stored is not kept.
+        If item.Scope = DriveProfileScope.SharedComputer AndAlso initialHash IsNot Nothing AndAlso initialHash = ProgramHash Then authorizedHash = initialHash
     End Sub
 
     Private Shared Sub WriteEntry(filePath As String, item As ProfileDrive)

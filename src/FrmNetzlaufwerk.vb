@@ -1400,6 +1400,7 @@ Partial Public Class frmNetz
         SekundenZähler -= 1
         Me.lblTime.Text = SekundenZähler
         If SekundenZähler <= 0 Then
+            tExit.Stop()
             btnTrennen_Click(btnTrennen, EventArgs.Empty)
         End If
     End Sub
@@ -1658,7 +1659,7 @@ Partial Public Class frmNetz
         End If
 
         If e.KeyData = Keys.F1 Then
-            Call Shell("HH.EXE ms-its:" & Pfad & "\netzlaufwerk.chm", 1)
+            Call Shell("HH.EXE ""ms-its:" & Pfad & "\netzlaufwerk.chm""", 1)
         End If
 
         If e.Control AndAlso e.KeyCode = Keys.A Then

@@ -398,7 +398,7 @@ Public Class LanguageManager
                     ' Version 2: evtl. vollständiger Pfad
                     If Path.IsPathRooted(langFile) Then
                         If File.Exists(langFile) Then
-                            Return Path.GetFileName(langFile)
+                            Return langFile
                         End If
                     Else
                         Dim fullPath = Path.Combine(
@@ -478,10 +478,10 @@ Public Class LanguageManager
     ' --- Steuerzeichen wie \n oder \t in echte Zeichen umwandeln ---
     Private Shared Function DecodeEscapes(value As String) As String
         If String.IsNullOrEmpty(value) Then Return value
-        ' Replacements run in this order, so "\\" first becomes "\" and a stored "Zeile1\nZeile2"
-        ' comes out as two lines. The dictionary keeps the raw text and decoding runs on every T
-        ' call.
-        Return value.Replace("\\", "\").Replace("\n", Environment.NewLine).Replace("\t", ControlChars.Tab)
+        ' An escaped backslash is held aside until \n and \t are decoded, so "C:\\neu" keeps it and a
+        ' stored "Zeile1\nZeile2" comes out as two lines. The dictionary keeps the raw text and
+        ' decoding runs on every T call.
+        Return value.Replace("\\", ChrW(0)).Replace("\n", Environment.NewLine).Replace("\t", ControlChars.Tab).Replace(ChrW(0), "\")
     End Function
 
 

@@ -521,11 +521,10 @@ Public Class LanguageManager
 
 					langValue = langValue.Trim()
 
-					' A rooted path must exist, but only its file name is returned, so the file is
-					' then looked up in the program folders.
+					' A rooted path must exist and is returned whole, so the file is loaded from there.
 					If IO.Path.IsPathRooted(langValue) Then
 						If Not IO.File.Exists(langValue) Then Exit Try
-						Return IO.Path.GetFileName(langValue)
+						Return langValue
 					End If
 
 					Dim candidate As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, langValue)
@@ -621,9 +620,11 @@ Public Class LanguageManager
 
 		' Escapes are decoded on every T call, never at load time, so the dictionary keeps the raw
 		' file text. Example: "Line1\nLine2" becomes two lines.
-		Return value.Replace("\\", "\") _
+		' An escaped backslash is held aside until \n and \t are decoded, so "C:\\neu" keeps it.
+		Return value.Replace("\\", ChrW(0)) _
 					.Replace("\n", Environment.NewLine) _
-					.Replace("\t", vbTab)
+					.Replace("\t", vbTab) _
+					.Replace(ChrW(0), "\")
 
 	End Function
 

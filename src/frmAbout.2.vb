@@ -79,7 +79,7 @@ Public Class frmAbout
         ElseIf e.KeyData = Keys.F1 Then
             ' The help file is looked for beside the executable; window style 1 shows HH.EXE with
             ' focus.
-            Shell("HH.EXE -mapid 1011 ms-its:" & hilfeverzeichnis & "\netzlaufwerk.chm", 1)
+            Shell("HH.EXE -mapid 1011 ""ms-its:" & hilfeverzeichnis & "\netzlaufwerk.chm""", 1)
         End If
     End Sub
 End Class

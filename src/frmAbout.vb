@@ -91,7 +91,7 @@ Public Class frmAbout
 
         If e.KeyData = Keys.F1 Then
             ' Opens the help file from the startup folder.
-            Shell("HH.EXE -mapid 1011 ms-its:" & strPath & "\netzlaufwerk.chm", AppWinStyle.NormalFocus)
+            Shell("HH.EXE -mapid 1011 ""ms-its:" & strPath & "\netzlaufwerk.chm""", AppWinStyle.NormalFocus)
         End If
 
     End Sub

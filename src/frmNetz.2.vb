@@ -76,7 +76,7 @@ Partial Public Class frmNetz
 
         strPfadw = ""
         lPfadw = 0
-        i = e.RowIndex + 1
+        i = CInt(dgvHosts.Rows(e.RowIndex).Cells(9).Value)
         intZell = e.ColumnIndex
 
         Select Case (e.ColumnIndex)
@@ -263,6 +263,7 @@ Partial Public Class frmNetz
         lblTime.Text = SekundenZähler
         If SekundenZähler <= 0 Then
             ' Zeit erreicht: wie ein Klick auf "Trennen"
+            tExit.Stop()
             btnTrennen_Click(btnTrennen, EventArgs.Empty)
         End If
     End Sub

@@ -91,7 +91,7 @@ Partial Public Class frmNetz
             Dim Test As Boolean = IniWriteValue("Setup", "PExit", strPExit, setPath & "\Settings.ini")
             Dim sCRC As System.UInt32 = CRC32_AW.Compute(System.Text.Encoding.UTF8.GetBytes(GetCRC))
             WritePrivateProfileString("Setup", "PChk", sCRC.ToString("X8"), setPath & "\Settings.ini")
-            SekundenZähler = tmpPExit
+            SekundenZähler = strPExit
         End If
     End Sub
     Private Sub txtVPNIP_GotFocus(sender As Object, e As EventArgs) Handles txtVPNIP.GotFocus

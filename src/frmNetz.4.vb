@@ -158,7 +158,7 @@ Partial Public Class frmNetz
 
         If e.KeyData = Keys.F1 Then
             Dim dblAns As Integer
-            dblAns = Shell("HH.EXE ms-its:" & path & "\netzlaufwerk.chm", vbNormalFocus)
+            dblAns = Shell("HH.EXE ""ms-its:" & path & "\netzlaufwerk.chm""", vbNormalFocus)
         End If
 
         If e.KeyData = Keys.F11 Then

@@ -296,7 +296,7 @@ Partial Public Class frmNetz
         Dim iErfolg As Boolean
 
         Do
-            iErfolg = Await Task.Run(Function() IstStrengeIPv4(vpnIp))
+            iErfolg = Await Task.Run(Function() IsVpnServerReachable(vpnIp))
             If iErfolg Then Return True
             Await Task.Delay(pauseMs)
         Loop While (Date.Now - beginnZeit).TotalSeconds < maximaleSekunden

@@ -240,7 +240,8 @@ Namespace ExtendedComponents
                 Speed = CSng(rnd.NextDouble() * 0.15 + 0.05)
             End Sub
 
-            Public Sub Move()
+            Public Sub Move(bounds As Size)
+                Me.bounds = bounds
                 ' Driftet soft zur Seite/unten
                 Position = New PointF(Position.X + Speed, Position.Y + Speed * 0.25F)
                 If Position.X > bounds.Width OrElse Position.Y > bounds.Height Then
@@ -422,7 +423,7 @@ Namespace ExtendedComponents
             Next
 
             ' --- Top Nebula Highlight ---
-            Using glow = New LinearGradientBrush(New Rectangle(0, 0, Width, Height \ 2),
+            Using glow = New LinearGradientBrush(New Rectangle(0, 0, Width, Math.Max(1, Height \ 2)),
                 Drawing.Color.FromArgb(20, 20, 120, 95),
                 Drawing.Color.FromArgb(0, 0, 0, 0),
                 LinearGradientMode.Vertical)
@@ -503,12 +504,12 @@ Namespace ExtendedComponents
 
             ' Desktop-Fog (oben und unten in Hintergrundfarbe)
             If m_withFog Then
-                Using fogUpBrush As LinearGradientBrush = New LinearGradientBrush(New Rectangle(0, 0, Width, Height \ 2), Drawing.Color.FromArgb(220, BackColor), Drawing.Color.FromArgb(0, BackColor), LinearGradientMode.Vertical)
+                Using fogUpBrush As LinearGradientBrush = New LinearGradientBrush(New Rectangle(0, 0, Width, Math.Max(1, Height \ 2)), Drawing.Color.FromArgb(220, BackColor), Drawing.Color.FromArgb(0, BackColor), LinearGradientMode.Vertical)
                     e.Graphics.FillRectangle(fogUpBrush, New Rectangle(0, 0, Width, Height \ 2))
                 End Using
             End If
             ' The bottom fade is always drawn, whatever WithFog is set to.
-            Using fogDownBrush As LinearGradientBrush = New LinearGradientBrush(New Rectangle(0, Height \ 2, Width, Height \ 2), Drawing.Color.FromArgb(0, BackColor), Drawing.Color.FromArgb(90, BackColor), LinearGradientMode.Vertical)
+            Using fogDownBrush As LinearGradientBrush = New LinearGradientBrush(New Rectangle(0, Height \ 2, Width, Math.Max(1, Height \ 2)), Drawing.Color.FromArgb(0, BackColor), Drawing.Color.FromArgb(90, BackColor), LinearGradientMode.Vertical)
                 e.Graphics.FillRectangle(fogDownBrush, New Rectangle(0, Height \ 2, Width, Height \ 2))
             End Using
         End Sub
@@ -553,7 +554,7 @@ Namespace ExtendedComponents
             Next
 
             For Each n In nebula
-                n.Move()
+                n.Move(SafeClientSize())
             Next
 
             ' The cached star bitmap is redrawn only every 3rd frame and the nebula every 30th, so

@@ -226,7 +226,8 @@ Partial Public Class ScrollerA
             Speed = CSng(rnd.NextDouble() * 0.15 + 0.05)
         End Sub
 
-        Public Sub Move()
+        Public Sub Move(bounds As Size)
+            Me.bounds = bounds
             Position = New PointF(Position.X + Speed, Position.Y + Speed * 0.25F)
             ' Past the right or bottom edge, the cloud re-enters fully left of the control at a
             ' height between half its own height above the top and the middle.
@@ -417,7 +418,7 @@ Partial Public Class ScrollerA
         For Each s In shootingStars
             s.Draw(e.Graphics)
         Next
-        Using aurora As New LinearGradientBrush(New Rectangle(0, 0, Width, Height \ 2), Color.FromArgb(20, 20, 120, 95), Color.FromArgb(0, 0, 0, 0), LinearGradientMode.Vertical)
+        Using aurora As New LinearGradientBrush(New Rectangle(0, 0, Width, Math.Max(1, Height \ 2)), Color.FromArgb(20, 20, 120, 95), Color.FromArgb(0, 0, 0, 0), LinearGradientMode.Vertical)
             e.Graphics.FillRectangle(aurora, New Rectangle(0, 0, Width, Height \ 2))
         End Using
         Dim lineHeight = GetLineHeight()
@@ -479,12 +480,12 @@ Partial Public Class ScrollerA
         End Using
         ' Fog comes after the text so lines fade out toward the top edge.
         If m_withFog Then
-            Using backgr As LinearGradientBrush = New LinearGradientBrush(New Rectangle(0, 0, Me.Width, Me.Height \ 2), Color.FromArgb(220, Me.BackColor), Color.FromArgb(0, Me.BackColor), LinearGradientMode.Vertical)
+            Using backgr As LinearGradientBrush = New LinearGradientBrush(New Rectangle(0, 0, Me.Width, Math.Max(1, Me.Height \ 2)), Color.FromArgb(220, Me.BackColor), Color.FromArgb(0, Me.BackColor), LinearGradientMode.Vertical)
                 e.Graphics.FillRectangle(backgr, New Rectangle(0, 0, Me.Width, Me.Height \ 2))
             End Using
         End If
         ' The lower half is always darkened slightly, whatever WithFog is.
-        Using backgrUnder As LinearGradientBrush = New LinearGradientBrush(New Rectangle(0, Me.Height \ 2, Me.Width, Me.Height \ 2), Color.FromArgb(0, Me.BackColor), Color.FromArgb(90, Me.BackColor), LinearGradientMode.Vertical)
+        Using backgrUnder As LinearGradientBrush = New LinearGradientBrush(New Rectangle(0, Me.Height \ 2, Me.Width, Math.Max(1, Me.Height \ 2)), Color.FromArgb(0, Me.BackColor), Color.FromArgb(90, Me.BackColor), LinearGradientMode.Vertical)
             e.Graphics.FillRectangle(backgrUnder, New Rectangle(0, Me.Height \ 2, Me.Width, Me.Height \ 2))
         End Using
     End Sub
@@ -517,7 +518,7 @@ Partial Public Class ScrollerA
             s.Move()
         Next
         For Each n In nebula
-            n.Move()
+            n.Move(SafeClientSize())
         Next
         ' Between these redraws the cached bitmaps show older positions.
         If frameCount Mod 3 = 0 Then UpdateStarField()

@@ -50,6 +50,25 @@ Public Class LanguageTests
     End Sub
 
     <Fact>
+    Public Sub RegistryLanguageGivenWithItsFullPathIsLoadedFromThere()
+        Dim folder = Path.Combine(Path.GetTempPath(), "nlw-language-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim own = Path.Combine(folder, "eigene.lng")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "english.lng"), own)
+        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Netzlaufwerke\Settings")
+            key.SetValue("Language", own)
+        End Using
+        Try
+            LanguageManager.LoadLanguage()
+            Assert.Equal("EN", LanguageManager.CurrentLanguageCode)
+            Assert.Equal("eigene.lng", LanguageManager.CurrentLanguageFile)
+        Finally
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Netzlaufwerke")
+            LanguageManager.LoadLanguage("deutsch.lng")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LanguageBoxOffersGermanAndEnglish()
         Dim languages = LanguageManager.GetAvailableLanguages()
         Assert.Equal("deutsch.lng", languages("DE"))

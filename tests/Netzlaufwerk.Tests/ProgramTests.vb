@@ -55,25 +55,35 @@ Public Class ProgramTests
         Return Nothing
     End Function
 
+    ''' <summary>The Preferences.ini of a portable copy run as root, in its own personal folder (its base folder ends with a separator).</summary>
+    Private Function Preferences() As String
+        Dim personal = Path.Combine(scratch, "root", "data", "Netzlaufwerk", "Portable",
+                                    CRC32_AW.ComputeHexFromString((AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/").ToUpperInvariant()))
+        Directory.CreateDirectory(personal)
+        Return Path.Combine(personal, "Preferences.ini")
+    End Function
+
+    ''' <summary>A shared entry P: that asks the program password, mapped as by an earlier run; returns the copies' table of mapped drives.</summary>
+    Private Function MappedProtectedDrive(admin As DriveProfiles) As String
+        Dim secret = Entry("P:", "\\127.0.0.1\geheim", DriveProfileScope.SharedComputer)
+        secret.RequireProgramPassword = True
+        admin.Save(secret)
+        WindowsStubs.NetworkDrives.StoreFile = Path.Combine(scratch, "root", "data", "WindowsHost", "network-drives.txt")
+        Assert.Equal(0, NetworkDriveService.Map("P:", "\\127.0.0.1\geheim", Nothing, Nothing))
+        Return WindowsStubs.NetworkDrives.StoreFile
+    End Function
+
     <Fact>
     Public Sub AutoModeWaitsForTheVpnConnectsSkipsProtectedEntriesAndTheCountdownDisconnectsThem()
         Dim admin = SharedSetUp("Start#123")
         Dim vpnEntry = Entry("Q:", "\\127.0.0.1\share", DriveProfileScope.SharedComputer)
         vpnEntry.WaitForVpn = True
         admin.Save(vpnEntry)
-        Dim secret = Entry("P:", "\\127.0.0.1\geheim", DriveProfileScope.SharedComputer)
-        secret.RequireProgramPassword = True
-        admin.Save(secret)
-        ' The countdown that ends the run after a skipped entry, in the copy's own personal folder
-        ' (its base folder ends with a separator).
-        Dim personal = Path.Combine(scratch, "root", "data", "Netzlaufwerk", "Portable",
-                                    CRC32_AW.ComputeHexFromString((AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c) & "/").ToUpperInvariant()))
-        Directory.CreateDirectory(personal)
-        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "PExit", "3", Path.Combine(personal, "Preferences.ini"))
-        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "VPN", "127.0.0.1", Path.Combine(personal, "Preferences.ini"))
-        ' The protected drive is mapped from an earlier run; the countdown's end disconnects it.
-        WindowsStubs.NetworkDrives.StoreFile = Path.Combine(scratch, "root", "data", "WindowsHost", "network-drives.txt")
-        Assert.Equal(0, NetworkDriveService.Map("P:", "\\127.0.0.1\geheim", Nothing, Nothing))
+        ' The countdown's end disconnects the protected drive.
+        MappedProtectedDrive(admin)
+        ' The countdown that ends the run after a skipped entry.
+        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "PExit", "3", Preferences())
+        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "VPN", "127.0.0.1", Preferences())
         Dim listener As New TcpListener(IPAddress.Loopback, 445)
         listener.Start()
         Try
@@ -92,6 +102,24 @@ Public Class ProgramTests
         Dim mappings = File.ReadAllText(Path.Combine(data, "WindowsHost", "network-drives.txt"))
         Assert.Contains("Q:" & vbTab & "\\127.0.0.1\share" & vbTab & "anna" & vbTab & "Daten Q:", mappings)
         Assert.DoesNotContain("P:", mappings)
+    End Sub
+
+    <Fact>
+    Public Sub CountdownEndDisconnectsTheProtectedDrivesOnceAndStops()
+        Dim mappings = MappedProtectedDrive(SharedSetUp("Start#123"))
+        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "PExit", "2", Preferences())
+        Using copy = StartCopy(Path.Combine(scratch, "root"), "/portable")
+            Try
+                Assert.True(WaitFor(Function() Not File.ReadAllText(mappings).Contains("P:"), 30), "the countdown did not disconnect")
+                ' Mapped again after the countdown's end, the drive stays.
+                Assert.Equal(0, NetworkDriveService.Map("P:", "\\127.0.0.1\geheim", Nothing, Nothing))
+                Thread.Sleep(3000)
+                Assert.Contains("P:", File.ReadAllText(mappings))
+            Finally
+                copy.Kill()
+                copy.WaitForExit()
+            End Try
+        End Using
     End Sub
 
     <Fact>
@@ -142,13 +170,17 @@ Public Class ProgramTests
             GetType(frmNetz).GetMethod("btnLog_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {Nothing, EventArgs.Empty})
             GetType(frmNetz).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {New KeyEventArgs(Keys.F1)})
         End Using
-        For Each viewer In {Tuple.Create("notepad.exe", log), Tuple.Create("HH.EXE", "netzlaufwerk.chm")}
+        ' The help file's path, which holds a space here, arrives as one argument.
+        For Each viewer In {Tuple.Create("notepad.exe", log), Tuple.Create("HH.EXE", "ms-its:" & Application.StartupPath & "\netzlaufwerk.chm")}
             Dim shown As Process = Nothing
-            Assert.True(WaitFor(Function()
-                                    shown = Running(viewer.Item1, viewer.Item2)
-                                    Return shown IsNot Nothing
-                                End Function, 10), viewer.Item1 & " was not started")
-            shown.Kill()
+            Dim started = WaitFor(Function()
+                                      shown = Running(viewer.Item1, viewer.Item2)
+                                      Return shown IsNot Nothing
+                                  End Function, 10)
+            ' A viewer given other arguments is closed as well, so that it keeps no output open.
+            If Not started Then shown = Running(viewer.Item1, "")
+            shown?.Kill()
+            Assert.True(started, viewer.Item1 & " was not started as asked")
         Next
     End Sub
 

@@ -56,6 +56,25 @@ Public Class SoundTests
     End Sub
 
     <Fact>
+    Public Sub ScrollerCloudsCrossItsWholeSizeAndItDrawsAtOnePixelHigh()
+        Using scroller As New ExtendedComponents.ScrollerA()
+            Dim firstWidth = scroller.ClientSize.Width
+            scroller.Size = New Drawing.Size(600, 400)
+            Dim animate = GetType(ExtendedComponents.ScrollerA).GetMethod("Animate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            For tick = 1 To 2200
+                animate.Invoke(scroller, Nothing)
+            Next
+            ' Every cloud has drifted 110 to 440 px from where it began, inside the first width.
+            Dim clouds As IEnumerable = GetType(ExtendedComponents.ScrollerA).GetField("nebula", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(scroller)
+            Assert.Contains(clouds.Cast(Of Object)(), Function(cloud) cloud.Position.X > firstWidth)
+            scroller.Size = New Drawing.Size(200, 1)
+            Using image As New Drawing.Bitmap(200, 1)
+                scroller.DrawToBitmap(image, New Drawing.Rectangle(0, 0, 200, 1))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SoundCannotPlayBeforeInitAndInitAgainRestarts()
         WindowsHost.Patches.Install()
         modSound.Sound_Destroy()
