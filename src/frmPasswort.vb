@@ -14,7 +14,7 @@ Public Class frmPasswort
     End Sub
 
     Private Sub btn_Ok_Click(sender As Object, e As EventArgs) Handles btn_Ok.Click
-        Me.DialogResult = DialogResult.Cancel
+        Me.DialogResult = DialogResult.OK
     End Sub
 
     Private Sub btn_Abbruch_Click(sender As Object, e As EventArgs) Handles btn_Abbruch.Click

@@ -1,4 +1,5 @@
-' The entry dialog as the program opens it: Apply closes it with OK and hands on the values.
+' The entry dialog as the program opens it: Apply closes it with OK and hands on the values; the
+' password prompt's OK does the same.
 Imports System.Windows.Forms
 
 <Collection("Forms")>
@@ -42,6 +43,18 @@ Public Class DialogTests
                                                    dialog.BtnBeenden.PerformClick()
                                                End Sub)
             Assert.Equal(DialogResult.Cancel, result)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PasswordPromptOkReturnsOkWithThePassword()
+        Using dialog As New frmPasswort()
+            Dim result = ShowAndAnswer(dialog, Sub()
+                                                   dialog.TBGPasswort = "Geheim#1"
+                                                   dialog.btn_Ok.PerformClick()
+                                               End Sub)
+            Assert.Equal(DialogResult.OK, result)
+            Assert.Equal("Geheim#1", dialog.TBGPasswort)
         End Using
     End Sub
 
