@@ -15,8 +15,11 @@ Public Class MD5Hash
 
         '
         'Generate MD5 hash bytes for a given file.
-        md5Provider.ComputeHash(sfStream)
-        sfStream.Close()
+        Try
+            md5Provider.ComputeHash(sfStream)
+        Finally
+            sfStream.Close()
+        End Try
 
         bsHash = md5Provider.Hash
         For lLoop = 0 To bsHash.Length - 1

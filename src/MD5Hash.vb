@@ -9,9 +9,9 @@ Public Class MD5Hash
         Dim bytHash() As Byte, i As Integer
         Dim sHex As String, sResult As String = ""
         ' Read-only with FileShare.Read, so other readers may keep the file open meanwhile.
-        Dim fs As System.IO.FileStream = New System.IO.FileStream(sFile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read, 8192)
-        oMD5.ComputeHash(fs)
-        fs.Close()
+        Using fs As System.IO.FileStream = New System.IO.FileStream(sFile, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read, 8192)
+            oMD5.ComputeHash(fs)
+        End Using
         bytHash = oMD5.Hash
         For i = 0 To bytHash.Length - 1
             sHex = Hex(bytHash(i))

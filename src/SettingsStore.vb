@@ -31,9 +31,10 @@ Public NotInheritable Class SettingsStore
         Dim value As New StringBuilder(65536)
 
         Dim effectivePath As String = System.IO.Path.GetFullPath(path)
-        ' Inside a transaction, reads of the same file go to the staged copy, so values written
-        ' earlier in the transaction are visible. Other files are read directly.
-        If current IsNot Nothing AndAlso
+        ' Inside an open transaction, reads of the same file go to the staged copy, so values
+        ' written earlier in the transaction are visible. Other files, and the file itself once the
+        ' transaction is complete, are read directly.
+        If current IsNot Nothing AndAlso Not current.IsCompleted AndAlso
            current.Path.Equals(effectivePath, StringComparison.OrdinalIgnoreCase) Then
             effectivePath = current.StagedPath
         End If

@@ -172,7 +172,7 @@ Partial Public Class frmNetz
         End If
 
         If Integer.TryParse(strID, AktRow) Then
-            SelRow = hti.RowIndex + 1
+            SelRow = hti.RowIndex
         Else
             AktRow = 0
             SelRow = 0
@@ -512,12 +512,16 @@ Partial Public Class frmNetz
         frm_Rueckgabe = frmA.ShowDialog
         Me.Visible = True
         If bolAend = True Then
-            dgvHosts.Rows(AktRow).Selected = True
+            dgvHosts.Rows(SelRow).Selected = True
             dgvHosts.Rows.Remove(dgvHosts.CurrentRow)
             Dim bSucc As Boolean
             bSucc = IniWriteValue("Netz", "LW" & strID, Nothing, setPath & "\Settings.ini")
             WritePrivateProfileString("Netz", "Pfad" & strID, Nothing, setPath & "\Settings.ini")
             WritePrivateProfileString("Netz", "PfadName" & strID, Nothing, setPath & "\Settings.ini")
+            WritePrivateProfileString("Netz", "Benutzer" & strID, Nothing, setPath & "\Settings.ini")
+            WritePrivateProfileString("Netz", "Passwort" & strID, Nothing, setPath & "\Settings.ini")
+            WritePrivateProfileString("Netz", "VPN" & strID, Nothing, setPath & "\Settings.ini")
+            WritePrivateProfileString("Netz", "PW" & strID, Nothing, setPath & "\Settings.ini")
             bolAend = False
 
             ' "PChk" über kumulativen Key-Hash aktualisieren

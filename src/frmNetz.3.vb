@@ -140,7 +140,7 @@ Partial Public Class frmNetz
             myMsg.lblTitel.Text = LanguageManager.T("COL_Passwort")
             myMsg.chkPW.Text = LanguageManager.T("chkPASSWORTV")
             myMsg.btnAbbruch.Text = LanguageManager.T("btnABBRUCH")
-            myMsg.btnOK.Text = LanguageManager.T("")
+            myMsg.btnOK.Text = LanguageManager.T("btnOK")
             k = myMsg.ShowDialog()
             Eingabe = myMsg.txtEingabe.Text
             If k > 1 Then Exit Sub
@@ -204,7 +204,7 @@ Partial Public Class frmNetz
             myMsg.lblTitel.Text = LanguageManager.T("")
             myMsg.chkPW.Text = LanguageManager.T("chkPASSWORTV")
             myMsg.btnAbbruch.Text = LanguageManager.T("btnABBRUCH")
-            myMsg.btnOK.Text = LanguageManager.T("")
+            myMsg.btnOK.Text = LanguageManager.T("btnOK")
 
             Dim K As DialogResult = myMsg.ShowDialog()
             Eingabe = myMsg.txtEingabe.Text

@@ -94,7 +94,7 @@ Partial Public Class frmNetz
 
         txtTimer.Text = ProgrammExit.ToString
         strCRC = strCRC & ProgrammExit
-        SekundenZähler = iZeit
+        SekundenZähler = ProgrammExit
 
         INI.Lesen("Setup", "vpnIP", "0", sb, sb.Capacity, setPath & "\Settings.ini")
         Dim sVPN As String = sb.ToString.Trim.ToLower
@@ -238,7 +238,7 @@ Partial Public Class frmNetz
             objPass.Label3.Text = LanguageManager.T("lblPASSWIEDERN")             ' "Geben Sie bitte das neue Passwort zur Überprüfung erneut ein."
 
             objPass.BtnCancel.Text = LanguageManager.T("btnABBRUCH")
-            objPass.BtnOk.Text = LanguageManager.T("")
+            objPass.BtnOk.Text = LanguageManager.T("btnOK")
 
             objPass.lblALTPASSWA.Text = LanguageManager.T("lblALTPASSWA")          ' "Passwort - Alt - abweichend"
             objPass.lblALTPASSWF.Text = LanguageManager.T("lblALTPASSWF")          ' "Passwort - Alt - falsch"

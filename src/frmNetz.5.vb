@@ -167,10 +167,12 @@ Partial Public Class frmNetz
 					MsgBox(sHilfe, MsgBoxStyle.Exclamation, LanguageManager.T("MSG_INFO"))
 					' Help is shown, then the application exits.
 					System.Windows.Forms.Application.Exit()
+					Exit Sub
 				Case "/log="
 					logAktiv = credPWD.ToLower = "true"
 				Case Else
 					System.Windows.Forms.Application.Exit()
+					Exit Sub
 			End Select
 		Next
 
