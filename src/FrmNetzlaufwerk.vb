@@ -508,7 +508,7 @@ Partial Public Class frmNetz
             If item.ErrorText IsNot Nothing Then
                 Throw New InvalidOperationException(item.ErrorText)
             End If
-            If NetworkDriveService.ExistingStatus(item.Letter, item.RemotePath) <> 10001 Then
+            If NetworkDriveService.ExistingStatus(item.Letter, item.RemotePath) <> NetworkDriveService.AlreadyConnected Then
                 Throw New InvalidOperationException(LanguageManager.T("PROFILE_NOT_MAPPED"))
             End If
 
@@ -1042,7 +1042,7 @@ Partial Public Class frmNetz
                 Dim vorhanden As Integer = Await Task.Run(Function() NetworkDriveService.ExistingStatus(eintrag.LW, eintrag.Pfad))
                 verbindungAbbruch.Token.ThrowIfCancellationRequested()
 
-                If vorhanden = 10001 Then
+                If vorhanden = NetworkDriveService.AlreadyConnected Then
                     DGV_SetStatus(rowIndex, LanguageManager.T("PROFILE_CONNECTED"), "")
                     erfolg.Add(eintrag.LW & ": " & LanguageManager.T("PROFILE_CONNECTED"))
                     ProgressPlus()
@@ -1110,7 +1110,7 @@ Partial Public Class frmNetz
                 Dim ergebnis As Integer = Await Task.Run(Function() MapDrive(eintrag.LW, eintrag.Pfad, eintrag.Benutzer, eintrag.Passwort))
                 Log("MapDrive Ergebnis für " & eintrag.LW & ": " & ergebnis.ToString())
 
-                If ergebnis = 0 OrElse ergebnis = 10001 Then
+                If ergebnis = 0 OrElse ergebnis = NetworkDriveService.AlreadyConnected Then
                     Try
                         Log("Laufwerk verbunden. RenameMapDrive startet.")
                         Dim umbenannt As Boolean = RenameMapDrive(eintrag.LW, eintrag.Anzeigename)
@@ -1224,7 +1224,7 @@ Partial Public Class frmNetz
     Private Function MapDriveFehlerText(code As Integer) As String
         Select Case code
             Case 0 : Return LanguageManager.T("MSG_ERFOLG")
-            Case 10001 : Return LanguageManager.T("PROFILE_CONNECTED")
+            Case NetworkDriveService.AlreadyConnected : Return LanguageManager.T("PROFILE_CONNECTED")
             Case 53 : Return LanguageManager.T("MSG_NWPNG")
             Case 67 : Return LanguageManager.T("MSG_ULNA")
             Case 85 : Return LanguageManager.T("MSG_LBBB")
@@ -1369,7 +1369,7 @@ Partial Public Class frmNetz
             For Each profileEntry As ProfileDrive In profiles.LoadEntries().
                 Where(Function(entry) entry.RequireProgramPassword AndAlso entry.ErrorText Is Nothing)
 
-                If NetworkDriveService.ExistingStatus(profileEntry.Letter, profileEntry.RemotePath) = 10001 Then
+                If NetworkDriveService.ExistingStatus(profileEntry.Letter, profileEntry.RemotePath) = NetworkDriveService.AlreadyConnected Then
                     Dim result As Integer = NetworkDriveService.Disconnect(profileEntry.Letter, False)
                     If result <> 0 Then
                         Log("Trennen fehlgeschlagen: " & profileEntry.Letter & "; " & New Win32Exception(result).Message)
