@@ -343,7 +343,7 @@ Partial Public Class frmNetz
                 item = New ProfileDrive With {.Scope = scope, .Slot = 0}
             End If
 
-            Using dlg As New FrmSettings
+            Using dlg As New frmSettings
                 LanguageManager.ApplyLanguage(dlg)
                 dlg.Text = LanguageManager.T(If(scope = DriveProfileScope.SharedComputer,
                                                "PROFILE_TITLE_SHARED",
@@ -637,7 +637,7 @@ Partial Public Class frmNetz
         End Try
     End Function
 
-    Private Async Sub frmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Async Sub frmNetz_Load(sender As Object, e As EventArgs) Handles Me.Load
         LanguageManager.LoadLanguage()
 
         Dim commandLanguage As String =
@@ -1412,14 +1412,14 @@ Partial Public Class frmNetz
 
     'Kontext Menü ausgelöst
     Private Sub ContextMenu_Click(sender As Object, e As EventArgs)
-        Dim TxT As String = CType(sender, ToolStripMenuItem).Text
-        If TxT = LanguageManager.T("MSG_BEA") Then
+        Dim txt As String = CType(sender, ToolStripMenuItem).Text
+        If txt = LanguageManager.T("MSG_BEA") Then
             EAendern()
-        ElseIf TxT = LanguageManager.T("MSG_LOE") Then
+        ElseIf txt = LanguageManager.T("MSG_LOE") Then
             ELoeschen()
-        ElseIf TxT = LanguageManager.T("MSG_NEU") Then
+        ElseIf txt = LanguageManager.T("MSG_NEU") Then
             NeuEintrag()
-        ElseIf TxT = LanguageManager.T("MSG_TRENNEN") Then
+        ElseIf txt = LanguageManager.T("MSG_TRENNEN") Then
             TrenneAusgewaehltesLaufwerk()
         End If
     End Sub
@@ -1499,7 +1499,7 @@ Partial Public Class frmNetz
         End Select
     End Sub
 
-    Private Sub txtvpnip_lostfocus(ByVal sender As Object, ByVal e As EventArgs) Handles txtVPNIP.LostFocus
+    Private Sub txtVPNIP_LostFocus(ByVal sender As Object, ByVal e As EventArgs) Handles txtVPNIP.LostFocus
         If profiles Is Nothing Then Return
 
         Try

@@ -69,9 +69,9 @@ Public Class LanguageManager
 		Dim content As String = Text.Encoding.UTF8.GetString(data)
 		Using reader As New IO.StringReader(content)
 			Do
-				Dim file As String = reader.ReadLine()
-				If file Is Nothing Then Exit Do
-				ParseLine(file)
+				Dim line As String = reader.ReadLine()
+				If line Is Nothing Then Exit Do
+				ParseLine(line)
 			Loop
 		End Using
 

@@ -24,7 +24,7 @@ Public Class frmPass
         _storedPassword = currentPassword
 
     End Sub
-    Private Sub frmChangePassword_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmPass_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' Null or empty counts as no password yet, so the old-password row is hidden and not
         ' checked.

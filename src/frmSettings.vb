@@ -101,7 +101,7 @@ Public Class frmSettings
         End If
     End Sub
 
-    Private Sub frmEingabe_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub frmSettings_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         If Abr = False Then
             Me.DialogResult = Windows.Forms.DialogResult.Abort
         End If
