@@ -213,12 +213,9 @@ Public Class LanguageManager
 			Case "lblAW_TT"
 				' Versionsnummer
 				Dim version As String = FileVersionInfo.GetVersionInfo(Application.ExecutablePath).ProductVersion
-				Dim progVersion As String = Application.ProductVersion.ToString()
 				Dim product As String = My.Application.Info.ProductName
 				Dim copyright As String = My.Application.Info.Copyright
-				Dim vText As String = TF("lblAW_TT", T("MSG_VERSION"), version, product, copyright, Environment.NewLine)
-
-				Return vText
+				Return TF("lblAW_TT", T("MSG_VERSION"), version, product, copyright, Environment.NewLine)
 
 			Case Else
 				Return T(key)

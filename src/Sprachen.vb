@@ -88,7 +88,6 @@ Module Sprachen
 
         Dim DateiLang As String = Nothing
         Dim i As Integer = 0
-        Dim sR As New Text.StringBuilder(1024)
         ' UCase makes the language code case-insensitive, so "en" selects the English file.
         Select Case UCase(frmNetz.Lang)
             Case "DE"

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 Public Class frmAbout
 
     Public Sub New()
@@ -34,8 +32,6 @@ Public Class frmAbout
         ScrollerA1.ForeColor = Color.FromArgb(230, 255, 245)
         ScrollerA1.TextAlignment = StringAlignment.Center
         ScrollerA1.TextFont = New Font("Segoe UI", 24, FontStyle.Bold, GraphicsUnit.Pixel)
-
-        Dim AssemblyVersion = Assembly.GetExecutingAssembly().GetName().Version
 
         ' The argument order must match the placeholders in ABOUT_TEXT, and the line break is
         ' passed as an argument.
