@@ -345,7 +345,7 @@ Public NotInheritable Class DriveProfiles
         builder.Append(Read(source, "Setup", "ProgPasswort", "Geheim"))
         ' The first accepted checksum covers the data up to ProgPasswort. The lockout fields below
         ' extend the same text into a second accepted checksum.
-        Dim expectedLegacyPassword = CRC32_AW.ComputeHexFromString(builder.ToString(), Nothing)
+        Dim expectedLegacyChecksum = CRC32_AW.ComputeHexFromString(builder.ToString(), Nothing)
 
         Dim fields = {"PWSperrVersuche", "PWSperre1", "PWSperre2", "PWFehlversuche", "PWSperrstufe", "PWGesperrtBisUtc"}
         Dim defaults = {"3", "60", "180", "0", "0", ""}
@@ -354,7 +354,7 @@ Public NotInheritable Class DriveProfiles
             builder.Append(value.Trim())
         Next
         Dim hash = Read(source, "Setup", "PChk")
-        If Not hash.Equals(expectedLegacyPassword, StringComparison.OrdinalIgnoreCase) _
+        If Not hash.Equals(expectedLegacyChecksum, StringComparison.OrdinalIgnoreCase) _
             AndAlso Not hash.Equals(CRC32_AW.ComputeHexFromString(builder.ToString(), Nothing), StringComparison.OrdinalIgnoreCase) Then _
             Throw New InvalidDataException(LanguageManager.T("PROFILE_IMPORT_CHECKSUM"))
     End Sub
