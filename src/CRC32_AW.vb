@@ -57,11 +57,11 @@ Public Class CRC32_AW
         Do
             ' Reads one byte per call from the current position to the end, without rewinding the
             ' stream.
-            Dim buffer As Integer = stream.ReadByte()
-            If buffer = -1 Then
+            Dim nextByte As Integer = stream.ReadByte()
+            If nextByte = -1 Then
                 Exit Do
             End If
-            Dim index As Byte = CByte((crc And &HFFUI) Xor CByte(buffer))
+            Dim index As Byte = CByte((crc And &HFFUI) Xor CByte(nextByte))
             crc = (crc >> 8) Xor _table(index)
         Loop
 
