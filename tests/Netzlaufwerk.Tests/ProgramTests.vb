@@ -81,8 +81,9 @@ Public Class ProgramTests
         admin.Save(vpnEntry)
         ' The countdown's end disconnects the protected drive.
         MappedProtectedDrive(admin)
-        ' The countdown that ends the run after a skipped entry.
-        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "PExit", "3", Preferences())
+        ' The countdown that ends the run after a skipped entry; it runs from the start too, so it
+        ' must outlast auto mode's 3 s wait before connecting.
+        WindowsHost.IniFiles.WritePrivateProfileString("Setup", "PExit", "10", Preferences())
         WindowsHost.IniFiles.WritePrivateProfileString("Setup", "VPN", "127.0.0.1", Preferences())
         Dim listener As New TcpListener(IPAddress.Loopback, 445)
         listener.Start()
