@@ -92,9 +92,10 @@ Namespace WindowsStubs
 
         ''' <summary>Stores the name Explorer shows for a mapped drive.</summary>
         Public Shared Sub SetName(local As String, name As String)
+            Dim device = DeviceName(local)
             SyncLock Gate
                 Dim list = Load()
-                Dim found = list.FirstOrDefault(Function(m) m.Letter = DeviceName(local))
+                Dim found = list.FirstOrDefault(Function(m) m.Letter = device)
                 If found Is Nothing Then Throw New FileNotFoundException(local)
                 found.Name = name.Replace(ControlChars.Tab, " "c)
                 Save(list)

@@ -81,7 +81,8 @@ Public NotInheritable Class Processes
         If Not CanElevate() Then Throw New Win32Exception(1223)
         ' The elevated copy runs the same exe (the host) under Mono, as root.
         Dim command = """" & startInfo.FileName & """ " & startInfo.Arguments
-        Dim elevated As New ProcessStartInfo(If(Syscall.getuid() = 0, "mono", "sudo"), If(Syscall.getuid() = 0, "", "-n -E mono ") & command) With {
+        Dim root = Syscall.getuid() = 0
+        Dim elevated As New ProcessStartInfo(If(root, "mono", "sudo"), If(root, "", "-n -E mono ") & command) With {
             .UseShellExecute = False, .WorkingDirectory = startInfo.WorkingDirectory}
         __result = Process.Start(elevated)
         Return False
